@@ -953,7 +953,7 @@ Public Class VMwareAgent
 #End Region
 
 #Region "Files"
-    Public Function getFileInfoFromFileInGuestByInstanceUUID(ByVal InstanceUUID As String, Credential As DeviceCredential, Path As String) As RemoteFileInfo
+    Public Function getFileInfoFromFileInGuestByInstanceUUID(ByVal InstanceUUID As String, Credential As DeviceCredential, Path As String) As VMFileMetadata
         Dim vm As VirtualMachine = Nothing
         Dim Result As New VMActionResult
         Try

@@ -422,7 +422,7 @@ Module Module1
           Dim EffectiveMemory As Long = c.TotalMemory - c.EffectiveMemory
           Console.WriteLine("Cluster : " + c.Name)
           Console.WriteLine("Hosts : " & c.EffectiveHosts)
-          Console.WriteLine("CPU : " & c.EffectiveCPU & " Used CPU : " & c.TotalCPU)
+          Console.WriteLine("CPU : " & c.TotalCPU & " Used CPU : " & EffectiveCPU)
           Console.WriteLine("Memory : " + FGGeneral.mdSyslogFunctions.CalcBytesToString(c.TotalMemory) + " Used Memory  " + FGGeneral.mdSyslogFunctions.CalcBytesToString(EffectiveMemory))
           Console.WriteLine("")
 

@@ -1,0 +1,41 @@
+Imports Xunit
+Imports System.IO
+Imports FGGeneral
+Imports nsvmware
+
+''' <summary>
+''' The sample vCenter, copied once per run into a temp folder that VIM_STANDIN_DIR points at.
+''' Each server name gets its own copy, so a test that changes a server's state takes a name
+''' of its own.
+''' </summary>
+Public Module Sample
+    Public Const User As String = "administrator@vsphere.local"
+    Public Const Password As String = "<password>"
+    Public Const Web01 As String = "50123456-0018-4a1b-9c2d-000000000018"
+    Public Const App01 As String = "50123456-0021-4a1b-9c2d-000000000021"
+    Public Const Db01 As String = "50123456-0025-4a1b-9c2d-000000000025"
+    Public Const Esx01 As String = "4c4c4544-0010-3510-8052-b4c04f4b3130"
+
+    Public ReadOnly Root As String = CreateRoot()
+
+    Private Function CreateRoot() As String
+        Dim Folder As String = Path.Combine(Path.GetTempPath(), "vcenter-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(Folder)
+        Environment.SetEnvironmentVariable("VIM_STANDIN_DIR", Folder)
+        Return Folder
+    End Function
+
+    ''' <summary>A fresh copy of the sample under this server name.</summary>
+    Public Function Server(Name As String) As String
+        Directory.CreateDirectory(Path.Combine(Root, Name))
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "vcenter", "vcenter.example", "inventory.xml"), Path.Combine(Root, Name, "inventory.xml"), True)
+        Return Name
+    End Function
+
+    ''' <summary>An agent logged in to a fresh copy of the sample under this server name.</summary>
+    Public Function Agent(ServerName As String) As VMwareAgent
+        Dim NewAgent As New VMwareAgent
+        Assert.True(NewAgent.Login(Server(ServerName), New DeviceCredential With {.Username = User, .Password = Password}), NewAgent.StatusMessage)
+        Return NewAgent
+    End Function
+End Module
