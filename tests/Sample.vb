@@ -32,6 +32,17 @@ Public Module Sample
         Return Name
     End Function
 
+    ''' <summary>
+    ''' Writes a file into a VM's guest file system on the server; the path is relative to the
+    ''' guest's root, e.g. "C/Temp/app.log".
+    ''' </summary>
+    Public Function GuestFile(ServerName As String, InstanceUUID As String, RelativePath As String, Content As Byte()) As String
+        Dim Local As String = Path.Combine(Root, ServerName, "guests", InstanceUUID, RelativePath)
+        Directory.CreateDirectory(Path.GetDirectoryName(Local))
+        File.WriteAllBytes(Local, Content)
+        Return Local
+    End Function
+
     ''' <summary>An agent logged in to a fresh copy of the sample under this server name.</summary>
     Public Function Agent(ServerName As String) As VMwareAgent
         Dim NewAgent As New VMwareAgent

@@ -209,11 +209,42 @@ Public Class VMwareAgent
     End Function
 #End Region
 
-    Public Function verifyVMGuestConnection(InstanceUUID As String, Credential As DeviceCredential)
+    ''' <summary>
+    ''' Asks the guest of the VM with this instance UUID whether it accepts the credential.
+    ''' </summary>
+    Public Function verifyVMGuestConnection(InstanceUUID As String, Credential As DeviceCredential) As VMActionResult
+        Dim Result As New VMActionResult
+        Dim authentication As New NamePasswordAuthentication
         Try
-            Return Nothing
+            If Not String.IsNullOrEmpty(InstanceUUID) Then
+                Dim vm As VirtualMachine = getVMByInstanceUUID(InstanceUUID)
+                If Not IsNothing(vm) Then
+                    Dim OperationsMgr As New GuestOperationsManager(vmClient, vmClient.ServiceContent.GuestOperationsManager)
+                    g = New GuestAuthManager(vm.Client, OperationsMgr.AuthManager)
+                    If Not IsNothing(Credential) Then
+                        If Not String.IsNullOrEmpty(Credential.Domain) Then
+                            authentication.Username = Credential.Domain & "\" & Credential.Username
+                        Else
+                            authentication.Username = Credential.Username
+                        End If
+                        authentication.Password = Credential.Password
+                    End If
+                    g.ValidateCredentialsInGuest(vm.MoRef, authentication)
+                    Result.Status = True
+                    Result.StatusText = "Guest accepted the credentials of " & authentication.Username
+                Else
+                    Result.Status = False
+                    Result.StatusText = "Could not find Virtual Machine by InstanceUUID " & InstanceUUID
+                End If
+            Else
+                Result.Status = False
+                Result.StatusText = "Missing InstanceUUID"
+            End If
+            Return Result
         Catch ex As Exception
-
+            Result.Status = False
+            Result.StatusText = "Error in verifyVMGuestConnection " & ex.Message.ToString
+            Return Result
         End Try
     End Function
 
@@ -538,14 +569,14 @@ Public Class VMwareAgent
             vmspec = Nothing
         End Try
     End Function
-    Public Function StopRunningProcessInGuestByInstanceUUID(ByVal InstanceUUID As String, Credential As DeviceCredential, Path As String, Arguments As String, WorkingDirectory As String) As VMActionResult
+    Public Function StopRunningProcessInGuestByInstanceUUID(ByVal InstanceUUID As String, Credential As DeviceCredential, ProcessID As Long) As VMActionResult
         Dim vm As VirtualMachine = Nothing
         Dim Result As New VMActionResult
         Try
             If Not String.IsNullOrEmpty(InstanceUUID) Then
                 vm = getVMByInstanceUUID(InstanceUUID)
                 If Not IsNothing(vm) Then
-                    Return RunProcessInGuest(vm, Path, Arguments, WorkingDirectory, Credential)
+                    Return StopRunningProcessInGuest(vm, ProcessID, Credential)
                 Else
                     Result.Status = False
                     Result.StatusText = "Could not find Virtual Machine by InstanceUUID " & InstanceUUID
@@ -962,6 +993,7 @@ Public Class VMwareAgent
                 If Not IsNothing(vm) Then
                     Dim VMFileInfo = getFileInfoFromFileInGuest(vm, Path, Credential)
                     Debug.WriteLine("")
+                    If Not IsNothing(VMFileInfo) Then Return New VMFileMetadata With {.Path = VMFileInfo.Path, .Size = VMFileInfo.Size, .ModificationTime = VMFileInfo.Attributes.ModificationTime}
                 Else
                 End If
             Else
