@@ -43,6 +43,19 @@ Public Module Sample
         Return Local
     End Function
 
+    ''' <summary>What the action writes to the debug output.</summary>
+    Public Function DebugOutput(Action As Action) As String
+        Dim Writer As New StringWriter
+        Dim Listener As New TextWriterTraceListener(Writer)
+        Trace.Listeners.Add(Listener)
+        Try
+            Action()
+        Finally
+            Trace.Listeners.Remove(Listener)
+        End Try
+        Return Writer.ToString()
+    End Function
+
     ''' <summary>An agent logged in to a fresh copy of the sample under this server name.</summary>
     Public Function Agent(ServerName As String) As VMwareAgent
         Dim NewAgent As New VMwareAgent

@@ -3065,6 +3065,7 @@ Public Class VMwareAgent
                 End If
 
                 Debug.WriteLine("Host System Health Status " & nceHost.Runtime.HealthSystemRuntime.SystemHealthInfo.ToString())
+                Return Result
 
             End If
         Catch ex As Exception
@@ -3218,6 +3219,7 @@ Public Class VMwareAgent
             For Each event1 As VMware.Vim.Event In events
                 Debug.WriteLine("")
             Next
+            Return events.Select(Function(e) e.FullFormattedMessage).ToList()
 
         Catch ex As Exception
             Debug.WriteLine("")
@@ -3385,9 +3387,12 @@ Public Class VMwareAgent
                 SnapShotUUID = instmor.Value.ToString()
                 NewSnapshotList = getCurrentSnapshotByVMUUID(UUID)
                 Debug.WriteLine("")
+                Result.Status = True
+                Result.StatusText = SnapShotUUID
+                Return Result
             Else
                 Result.Status = False
-                Result.StatusText = "No Snapshot Name applied."
+                Result.StatusText = "No Virtual Machine found with InstanceUUID " & UUID
                 Return Result
             End If
         Catch ex As Exception
@@ -3479,6 +3484,7 @@ Public Class VMwareAgent
         Try
             DialListData = vmClient.FindEntityViews(GetType(Folder), Nothing, Nothing, Nothing)
             Debug.WriteLine("")
+            Return DialListData
 
         Catch ex As Exception
             Debug.WriteLine("")
@@ -3493,6 +3499,7 @@ Public Class VMwareAgent
             filter.Add("MoRef.Value", FolderID)
 
             DialListData = vmClient.FindEntityViews(GetType(Folder), Nothing, filter, Nothing)
+            Return DialListData
 
 
         Catch ex As Exception
@@ -3564,7 +3571,9 @@ Public Class VMwareAgent
 
                 vm = getVMByInstanceUUID(UUID)
                 If CDbl(vm.Guest.ToolsStatus) = "2" Then
+                    Return False
                 Else
+                    Return True
                 End If
                 Debug.WriteLine("")
             Else
