@@ -25,10 +25,14 @@ Public Module Sample
         Return Folder
     End Function
 
-    ''' <summary>A fresh copy of the sample under this server name.</summary>
+    ''' <summary>A copy of the sample under this server name, made on first use.</summary>
     Public Function Server(Name As String) As String
-        Directory.CreateDirectory(Path.Combine(Root, Name))
-        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "vcenter", "vcenter.example", "inventory.xml"), Path.Combine(Root, Name, "inventory.xml"), True)
+        SyncLock Root
+            If Not Directory.Exists(Path.Combine(Root, Name)) Then
+                Directory.CreateDirectory(Path.Combine(Root, Name))
+                File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "vcenter", "vcenter.example", "inventory.xml"), Path.Combine(Root, Name, "inventory.xml"))
+            End If
+        End SyncLock
         Return Name
     End Function
 

@@ -35,6 +35,9 @@ Public Class vmInfrastructureConnections
 
     Shared Function vmInfrastructure_AddConnection(vmConnection As vmInfrastructureConnection) As Boolean
         Try
+            If checkIfInfrastructureIDExist(vmConnection.Infrastructure.vmInfrastructureID) Then Return False
+            vmInfrastructureConnectionList.Add(vmConnection)
+            Return True
         Catch ex As Exception
 
         End Try
@@ -42,6 +45,9 @@ Public Class vmInfrastructureConnections
 
     Shared Function vmInfrastructure_RemoveConnection(vmInfrastructureID As String) As Boolean
         Try
+            If Not checkIfInfrastructureIDExist(vmInfrastructureID) Then Return False
+            vmInfrastructureConnectionList.RemoveAll(Function(c) c.Infrastructure.vmInfrastructureID = vmInfrastructureID)
+            Return True
         Catch ex As Exception
 
         End Try
@@ -54,7 +60,7 @@ Public Class vmInfrastructureConnections
         End Try
     End Function
 
-    Private Function checkIfInfrastructureIDExist(vmInfrastructureID As String) As Boolean
+    Private Shared Function checkIfInfrastructureIDExist(vmInfrastructureID As String) As Boolean
         Try
             For Each vmConnection In vmInfrastructureConnectionList
                 ' An entry whose Infrastructure is Nothing throws here, and the catch returns
