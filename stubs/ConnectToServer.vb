@@ -12,11 +12,11 @@ Public Interface IManagementServer
     Function vm_DiscoverHostsFromVirtualInfrastructureConnection(vmInfrastructureID As String) As List(Of vmHost)
     Function vm_getInfrastructureDeviceByInstanceUUID(InstanceUUID As String) As vmInfrastructureDevice
     Function vm_checkIfExistInfrastructureDeviceByInstanceUUID(InstanceUUID As String) As Boolean
-    Function vm_AddInfrastructureDevice(Device As vmInfrastructureDevice) As Boolean
-    Function vm_UpdatevmInfrastructureDeviceByInstanceUUIDAndInfrastructureID(Device As vmInfrastructureDevice) As Boolean
+    Sub vm_AddInfrastructureDevice(Device As vmInfrastructureDevice)
+    Sub vm_UpdatevmInfrastructureDeviceByInstanceUUIDAndInfrastructureID(Device As vmInfrastructureDevice)
     Function vm_checkIfExistInfrastructureHostByInstanceUUID(InstanceUUID As String) As Boolean
-    Function vm_AddInfrastructureHost(Host As vmInfrastructureHost) As Boolean
-    Function vm_UpdatevmInfrastructureHostByInstanceUUIDAndInfrastructureID(Host As vmInfrastructureHost) As Boolean
+    Sub vm_AddInfrastructureHost(Host As vmInfrastructureHost)
+    Sub vm_UpdatevmInfrastructureHostByInstanceUUIDAndInfrastructureID(Host As vmInfrastructureHost)
     Function GetDeviceCredential(DeviceCredentialID As String) As DeviceCredential
     Function vm_checkIfDirExistInvmGuestByInstanceUUID(vmInfrastructureID As String, InstanceUUID As String, Path As String, Cred As DeviceCredential) As VMActionResult
     Function vm_checkIfFileExistInvmGuestByInstanceUUID(vmInfrastructureID As String, InstanceUUID As String, Path As String, Cred As DeviceCredential) As VMActionResult

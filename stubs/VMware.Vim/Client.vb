@@ -5,7 +5,6 @@ Imports System.Collections.Specialized
 Imports System.Reflection
 
 Public Enum CommunicationProtocol
-    HTTP
     HTTPS
 End Enum
 

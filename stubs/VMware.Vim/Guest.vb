@@ -29,7 +29,6 @@ End Class
 Public Enum GuestFileType
     file
     directory
-    symlink
 End Enum
 
 Public Class GuestFileAttributes
@@ -50,8 +49,6 @@ End Class
 
 Public Class FileTransferInformation
     Public Property Url As String
-    Public Property Size As Long
-    Public Property Attributes As GuestFileAttributes
 End Class
 
 Public Class GuestOperationsManager
@@ -220,7 +217,7 @@ Public Class GuestFileManager
     Public Function InitiateFileTransferFromGuest(Vm As ManagedObjectReference, Auth As NamePasswordAuthentication, GuestFilePath As String) As FileTransferInformation
         Dim Local As String = LocalPath(Vm, Auth, GuestFilePath)
         If Not File.Exists(Local) Then Throw New VimException("File " & GuestFilePath & " was not found")
-        Return New FileTransferInformation With {.Url = GuestTransfers.Register(Local, "GET"), .Size = New FileInfo(Local).Length}
+        Return New FileTransferInformation With {.Url = GuestTransfers.Register(Local, "GET")}
     End Function
 End Class
 

@@ -22,10 +22,7 @@ Public Enum VirtualMachineToolsStatus
 End Enum
 
 Public Enum HostSystemPowerState
-    poweredOff
     poweredOn
-    standBy
-    unknown
 End Enum
 
 Public Class ElementDescription
@@ -241,7 +238,6 @@ Public Class HostNetworkInfo
 End Class
 
 Public Class HostVirtualNic
-    Public Property Device As String
     Public Property Spec As HostVirtualNicSpec
 End Class
 

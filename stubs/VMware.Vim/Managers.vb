@@ -33,8 +33,6 @@ End Class
 
 Public Enum EventFilterSpecRecursionOption
     all
-    children
-    self
 End Enum
 
 Public Class EventFilterSpecByEntity
@@ -105,16 +103,10 @@ End Class
 #Region "Performance"
 Public Enum PerfSummaryType
     average
-    maximum
-    minimum
-    latest
-    summation
-    none
 End Enum
 
 Public Enum PerfStatsType
     absolute
-    delta
     rate
 End Enum
 
@@ -144,7 +136,6 @@ Public Class PerfQuerySpec
 End Class
 
 Public Class PerfEntityMetricBase
-    Public Property Entity As ManagedObjectReference
 End Class
 
 Public Class PerfEntityMetric
@@ -153,7 +144,6 @@ Public Class PerfEntityMetric
 End Class
 
 Public Class PerfMetricSeries
-    Public Property Id As PerfMetricId
 End Class
 
 Public Class PerfMetricIntSeries
@@ -190,9 +180,9 @@ Public Class PerformanceManager
             For Each Series As StandInPerfSeries In Server.Inventory.PerfSeries.Where(Function(s) s.Entity = Spec.Entity.Value AndAlso (Spec.IntervalId Is Nothing OrElse s.Interval = Spec.IntervalId) AndAlso Spec.MetricId.Any(Function(m) m.CounterId = s.CounterId AndAlso m.Instance = s.Instance))
                 Dim Samples As List(Of Long) = Series.Values.Where(Function(v, i) InWindow(Server.OpenedAt.AddSeconds(-(Series.Values.Length - 1 - i) * Series.Interval), Spec)).ToList()
                 If Spec.MaxSample IsNot Nothing Then Samples = Samples.Skip(Math.Max(0, Samples.Count - Spec.MaxSample.Value)).ToList()
-                SeriesList.Add(New PerfMetricIntSeries With {.Id = New PerfMetricId With {.CounterId = Series.CounterId, .Instance = Series.Instance}, .Value = Samples.ToArray()})
+                SeriesList.Add(New PerfMetricIntSeries With {.Value = Samples.ToArray()})
             Next
-            Result.Add(New PerfEntityMetric With {.Entity = Spec.Entity, .Value = SeriesList.ToArray()})
+            Result.Add(New PerfEntityMetric With {.Value = SeriesList.ToArray()})
         Next
         Return Result.ToArray()
     End Function
