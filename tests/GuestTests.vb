@@ -114,6 +114,7 @@ Public Class GuestTests
         Dim Uploaded As VMActionResult = Agent.UploadFilesToGuestByInstanceUUID(Sample.Web01, New List(Of String) From {Path.Combine(Work, "setup.msi")}, "C:\Drop", Cred)
         Assert.Contains("successfully uploaded", Uploaded.StatusText)
         Dim Back As String = Directory.CreateDirectory(Path.Combine(Work, "back")).FullName
+        File.WriteAllBytes(Path.Combine(Back, "setup.msi"), New Byte(30000) {})
         Dim Downloaded As VMActionResult = Agent.DownloadFilesFromGuestByInstanceUUID(Sample.Web01, New List(Of String) From {"C:\Drop\setup.msi"}, Back, Cred)
         Assert.Contains("successfully downloaded", Downloaded.StatusText)
         Assert.Equal(Content, File.ReadAllBytes(Path.Combine(Back, "setup.msi")))

@@ -1818,7 +1818,7 @@ Public Class VMwareAgent
                 ' validate the server certificate of the transfer endpoint
                 HttpWReq.ServerCertificateValidationCallback = New System.Net.Security.RemoteCertificateValidationCallback(AddressOf CheckRemoteserverCertificate)
 
-                Using fStream As FileStream = File.Open(DownloadPath & "\" & Path.GetFileName(DownloadFile), FileMode.OpenOrCreate, FileAccess.Write, FileShare.Write)
+                Using fStream As FileStream = File.Open(DownloadPath & "\" & Path.GetFileName(DownloadFile), FileMode.Create, FileAccess.Write, FileShare.Write)
                     WRes = HttpWReq.GetResponse()
                     If WRes.ContentLength > 0 Then
                         Using rStream As Stream = HttpWReq.GetResponse.GetResponseStream()
