@@ -31,6 +31,7 @@ Public Class vmGuest
     Public Property IPAddresses As New List(Of String)
     Public Property MACAddresses As New List(Of String)
     Public Property vmSnapshot As Boolean
+    Public Property Snapshots As List(Of vmSnapshotInfo)
     Public Property canPowerOn As Boolean
     Public Property canPowerOff As Boolean
     Public Property canRestart As Boolean

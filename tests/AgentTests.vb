@@ -27,7 +27,7 @@ Public Class AgentTests
         Dim Output As String = Sample.DebugOutput(Sub() Second.ListSessions(Second.vmSessionMgr))
         Assert.Contains(First.vmUserSession.Key & " administrator@vsphere.local ", Output)
         Assert.Contains(Second.vmUserSession.Key & " administrator@vsphere.local ", Output)
-        First.Disconnect()
+        Assert.True(First.Disconnect())
         Assert.Equal({Second.vmUserSession.Key}, Second.vmSessionMgr.SessionList.Select(Function(s) s.Key))
     End Sub
 

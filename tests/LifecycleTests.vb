@@ -86,9 +86,10 @@ Public Class LifecycleTests
     End Sub
 
     <Fact>
-    Public Sub ListsAllVMsWithTheirSnapshotFlag()
+    Public Sub ListsAllVMsWithTheirSnapshots()
         Dim Vms As List(Of vmGuest) = Sample.Agent("snapshots-all.example").getAllSnapshots()
         Assert.Equal({"web01"}, Vms.Where(Function(v) v.vmSnapshot).Select(Function(v) v.Name))
+        Assert.Equal("Before patch", Vms.Single(Function(v) v.vmSnapshot).Snapshots.Single().Name)
         Assert.Equal(3, Vms.Count)
     End Sub
 

@@ -83,15 +83,15 @@ Public Class VMwareAgent
         Try
 
             ' Exceptions from either logout or disconnect are swallowed, so calling this on a
-            ' session that is already closed does not raise.
+            ' session that is already closed does not raise; it returns False.
             If Not IsNothing(vmSessionMgr) Then
                 vmSessionMgr.Client.Logout()
                 vmSessionMgr.Client.Disconnect()
-            End If
-            If Not IsNothing(vmClient) Then
+            ElseIf Not IsNothing(vmClient) Then
                 vmClient.Logout()
                 vmClient.Disconnect()
             End If
+            Return True
         Catch ex As Exception
 
         End Try
@@ -269,6 +269,10 @@ Public Class VMwareAgent
                     Result.StatusText = "No Virtual Machine found with InstanceUUID " & InstanceUUID
                     Return Result
                 End If
+            Else
+                Result.Status = False
+                Result.StatusText = "No InstanceUUID Applied, could not contact VM"
+                Return Result
             End If
         Catch ex As Exception
             Result.Status = False
@@ -533,7 +537,7 @@ Public Class VMwareAgent
                 If FileExist.Status Then
                     vmspec.ProgramPath = Path
                     vmspec.Arguments = Arguments
-                    vmspec.WorkingDirectory = ""
+                    vmspec.WorkingDirectory = WorkingDirectory
                     ' Only the launch is confirmed; the process may still fail or exit later.
                     ' The returned ID is not passed back to the caller.
                     Dim processID As Long = ProcessManager.StartProgramInGuest(vm.MoRef, authentication, vmspec)
@@ -1851,6 +1855,7 @@ Public Class VMwareAgent
             Result.StatusText = "Failed to Download File " & ex.Message.ToString
             Return Result
         Finally
+            If Not IsNothing(WRes) Then WRes.Close()
             HttpWReq = Nothing
             WRes = Nothing
         End Try
@@ -3216,6 +3221,7 @@ Public Class VMwareAgent
             ' Get events
             '
             Dim events As VMware.Vim.Event() = ecollector.LatestPage
+            ecollector.DestroyCollector()
             For Each event1 As VMware.Vim.Event In events
                 Debug.WriteLine("")
             Next
@@ -3240,7 +3246,7 @@ Public Class VMwareAgent
             vmList = getVMsByState("")
             For Each vm In vmList
                 If vm.vmSnapshot = True Then
-                    getCurrentSnapshotsByvmID(vm.vmMoref.ToString)
+                    vm.Snapshots = getCurrentSnapshotsByvmID(vm.vmMoref.ToString)
                 End If
             Next
 

@@ -55,7 +55,8 @@ Public Class EventManager
     Public Function CreateCollectorForEvents(Filter As EventFilterSpec) As ManagedObjectReference
         Dim Server As StandInServer = Me.Server()
         SyncLock Server
-            Dim Collector As New ManagedObjectReference("EventHistoryCollector", "collector-" & (Server.CollectorPageSizes.Count + 1))
+            Server.CollectorCount += 1
+            Dim Collector As New ManagedObjectReference("EventHistoryCollector", "collector-" & Server.CollectorCount)
             Server.CollectorPageSizes(Collector.Value) = 10
             Return Collector
         End SyncLock
@@ -72,6 +73,13 @@ Public Class EventHistoryCollector
         Dim Server As StandInServer = Me.Server()
         SyncLock Server
             Server.CollectorPageSizes(MoRef.Value) = MaxCount
+        End SyncLock
+    End Sub
+
+    Public Sub DestroyCollector()
+        Dim Server As StandInServer = Me.Server()
+        SyncLock Server
+            Server.CollectorPageSizes.Remove(MoRef.Value)
         End SyncLock
     End Sub
 

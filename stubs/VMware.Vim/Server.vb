@@ -56,6 +56,7 @@ Friend Class StandInServer
     Friend ReadOnly Sessions As New List(Of UserSession)
     Friend ReadOnly Events As New List(Of [Event])
     Friend ReadOnly CollectorPageSizes As New Dictionary(Of String, Integer)
+    Friend CollectorCount As Integer
 
     Friend Shared Function Open(Server As String) As StandInServer
         Dim Folder As String = Path.GetFullPath(Path.Combine(If(Environment.GetEnvironmentVariable("VIM_STANDIN_DIR"), ""), Server))
