@@ -86,6 +86,16 @@ Public Class ConsoleTests
         Assert.Contains("Cluster : Cluster1" & Environment.NewLine & "Hosts : 2", Output)
         Assert.Contains("CPU : 57600 Used CPU : 6400", Output)
         Assert.Contains("Memory : 128 GB Used Memory  8 GB", Output)
+        Dim NoSummary As String = Sample.Server("cluster-nosummary.example")
+        Dim Inventory As String = Path.Combine(Sample.Root, NoSummary, "inventory.xml")
+        File.WriteAllText(Inventory, Text.RegularExpressions.Regex.Replace(File.ReadAllText(Inventory), "<Summary><TotalCpu>.*</Summary>", ""))
+        Using Program As Process = Start(NoSummary, Sample.User, Sample.Password)
+            Program.StandardInput.WriteLine("5")
+            Program.StandardInput.Close()
+            Program.StandardOutput.ReadToEnd()
+            Program.WaitForExit()
+            Assert.Equal(0, Program.ExitCode)
+        End Using
     End Sub
 
     <Fact>

@@ -128,9 +128,10 @@ Module Module1
             Call ListHosthardwareHealthNotGreen()
           Case "13"
             Call HostPerf()
-          ' An unknown choice returns here, before Disconnect is called.
+          ' An unknown choice disconnects and returns here.
           Case Else
             Console.WriteLine("Wrong choice")
+            vmAgent.Disconnect()
             Return
         End Select
         vmAgent.Disconnect()
@@ -252,15 +253,16 @@ Module Module1
       If ikkecc.Status = True Then
         Dim vmFiles As New List(Of String)
         ' Directory.GetFiles takes only the top-level files of SourcePath; a missing source
-        ' folder throws, and the empty Catch swallows it.
+        ' folder throws, and the Catch prints its message.
         vmFiles.AddRange(Directory.GetFiles(SourcePath))
         Dim krestId As VMActionResult = ConnectToServer.mgr.vm_UploadFilesToGuestByInstanceUUID(SelectedVMguest.vmInfrastructureID, SelectedVMguest.vmInstanceUUID, vmFiles, InstallPath, Cred)
         If krestId.Status = True Then
 
         Else
-
+          Console.WriteLine("Failed to upload files " + krestId.StatusText)
+          Return
         End If
-        ' The installer runs whatever the upload status was.
+        ' The installer runs only after a successful upload.
         Dim igReTAOL As VMActionResult = ConnectToServer.mgr.vm_RunProcessInGuestByInstanceUUID(SelectedVMguest.vmInfrastructureID, SelectedVMguest.vmInstanceUUID, Cred, InstallPath + "\nsagentservice2.exe", "-i", "")
         ' A fixed 3-second gap is the only spacing between the installer call and the service
         ' start.
@@ -273,12 +275,12 @@ Module Module1
         End If
       End If
     Catch ex As Exception
-
+      Console.WriteLine("Error in InstallAgentInguest " + ex.Message.ToString)
     End Try
   End Sub
   ''' <summary>
-  ''' Every exit through the empty Catch ends the function without a Return, so an exception
-  ''' anywhere in the sequence yields Nothing rather than a VMActionResult.
+  ''' An exception anywhere in the sequence ends it with Status False and the exception's
+  ''' message in StatusText.
   ''' </summary>
   Function UninstallEvtelinAgentInGuest(SelectedVMguest As vmGuest, Cred As DeviceCredential, UninstallPath As String) As VMActionResult
     ' Whatever UninstallPath the caller passes, every check, uninstall and delete below works on
@@ -330,11 +332,13 @@ Module Module1
           ' A 10-second pause between the uninstall and the recursive delete of the directory.
           System.Threading.Thread.Sleep(10000)
           Dim DeleteAction As VMActionResult = ConnectToServer.mgr.vm_deleteDirectoryInvmGuestByInstanceUUID(SelectedVMguest.vmInfrastructureID, SelectedVMguest.vmInstanceUUID, UninstallPath, True, Cred)
-          ' The final Status reflects only the delete step; a successful delete replaces any
-          ' earlier stop or uninstall failure text with "Uninstall Successfull".
+          ' A successful delete reports "Uninstall Successfull" only when neither the stop nor
+          ' the uninstall recorded a failure.
           If DeleteAction.Status = True Then
-            HartReturn.Status = True
-            HartReturn.StatusText = "Uninstall Successfull"
+            If String.IsNullOrEmpty(HartReturn.StatusText) Then
+              HartReturn.Status = True
+              HartReturn.StatusText = "Uninstall Successfull"
+            End If
           Else
             HartReturn.Status = False
             HartReturn.StatusText = "Failed to delete Directory and files " + DeleteAction.StatusText
@@ -347,7 +351,9 @@ Module Module1
 
       Return HartReturn
     Catch ex As Exception
-
+      HartReturn.Status = False
+      HartReturn.StatusText = "Error in UninstallEvtelinAgentInGuest " + ex.Message.ToString
+      Return HartReturn
     End Try
   End Function
   Function StopNSWinagentService() As VMActionResult
@@ -374,7 +380,8 @@ Module Module1
         If krestId.Status = True Then
 
         Else
-
+          Console.WriteLine("Failed to upload files " + krestId.StatusText)
+          Return
         End If
         Dim igReTAOL As VMActionResult = ConnectToServer.mgr.vm_RunProcessInGuestByInstanceUUID(SelectedVMguest.vmInfrastructureID, SelectedVMguest.vmInstanceUUID, Cred, InstallPath + "\nsagentservice2.exe", "-i", "")
         System.Threading.Thread.Sleep(3000)
@@ -386,6 +393,7 @@ Module Module1
         End If
       End If
     Catch ex As Exception
+      Console.WriteLine("Error in UpdateAgentInguest " + ex.Message.ToString)
     End Try
   End Sub
   Sub TestAutomation()
@@ -432,7 +440,7 @@ Module Module1
     Catch ex As Exception
       Console.WriteLine("Error in ListClusters " + ex.Message.ToString)
     Finally
-      ClusterList.Clear()
+      If IsNothing(ClusterList) = False Then ClusterList.Clear()
       ClusterList = Nothing
     End Try
   End Sub
@@ -449,8 +457,9 @@ Module Module1
         End If
         If v.MACAddresses.Count > 0 Then
           vmDevice.MacAddress = v.MACAddresses(0)
+        Else
+          vmDevice.MacAddress = ""
         End If
-        vmDevice.MacAddress = ""
         vmDevice.VirtualInfrastructureID = v.vmInstanceUUID
         vmDevice.Active = True
         vmDevice.WMIOperatingSystem = v.RunningGuestOS
@@ -532,14 +541,14 @@ Module Module1
         vmH.vmInfrastructureID = vh.vmInfrastructureID
         vmH.vmInstanceUUID = vh.vmUUID
         vmH.IPAddress = vh.IPAddress
-        If ConnectToServer.mgr.vm_checkIfExistInfrastructureHostByInstanceUUID(vh.vmInstanceUUID) = False Then
+        If ConnectToServer.mgr.vm_checkIfExistInfrastructureHostByInstanceUUID(vh.vmUUID) = False Then
           ConnectToServer.mgr.vm_AddInfrastructureHost(vmH)
         Else
           ConnectToServer.mgr.vm_UpdatevmInfrastructureHostByInstanceUUIDAndInfrastructureID(vmH)
         End If
       Next
     Catch ex As Exception
-
+      Console.WriteLine("Error in DiscoverVirtualInfrastructureFromConnection " + ex.Message.ToString)
     End Try
   End Sub
 
@@ -636,6 +645,7 @@ Module Module1
       For Each vmhost In vmHostList
         Console.WriteLine(vmhost.Hostname + " " + vmhost.IPAddress + " " + vmhost.Name + " " + vmhost.vmHostRuntimeState + " " + vmhost.vmMoref + " " + vmhost.vmUUID)
         Dim hostStatus As Integer = vmAgent.getHostStatusByHostUUID(vmhost.vmUUID)
+        Console.WriteLine("Host Status : " & CType(hostStatus, VMware.Vim.ManagedEntityStatus).ToString)
       Next
     Catch ex As Exception
       Debug.WriteLine("")
