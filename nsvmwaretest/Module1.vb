@@ -249,28 +249,28 @@ Module Module1
     Dim SourcePath As String = "c:\AgentInstall\v3"
     Dim InstallPath As String = "c:\program files (x86)\evtelin\windows agent"
     Try
-      Dim ikkecc As VMActionResult = ConnectToServer.mgr.vm_checkIfDirExistInvmGuestByInstanceUUID(SelectedVMguest.vmInfrastructureID, SelectedVMguest.vmInstanceUUID, InstallPath, Cred)
-      If ikkecc.Status = True Then
+      Dim InstallDirExist As VMActionResult = ConnectToServer.mgr.vm_checkIfDirExistInvmGuestByInstanceUUID(SelectedVMguest.vmInfrastructureID, SelectedVMguest.vmInstanceUUID, InstallPath, Cred)
+      If InstallDirExist.Status = True Then
         Dim vmFiles As New List(Of String)
         ' Directory.GetFiles takes only the top-level files of SourcePath; a missing source
         ' folder throws, and the Catch prints its message.
         vmFiles.AddRange(Directory.GetFiles(SourcePath))
-        Dim krestId As VMActionResult = ConnectToServer.mgr.vm_UploadFilesToGuestByInstanceUUID(SelectedVMguest.vmInfrastructureID, SelectedVMguest.vmInstanceUUID, vmFiles, InstallPath, Cred)
-        If krestId.Status = True Then
+        Dim UploadResult As VMActionResult = ConnectToServer.mgr.vm_UploadFilesToGuestByInstanceUUID(SelectedVMguest.vmInfrastructureID, SelectedVMguest.vmInstanceUUID, vmFiles, InstallPath, Cred)
+        If UploadResult.Status = True Then
 
         Else
-          Console.WriteLine("Failed to upload files " + krestId.StatusText)
+          Console.WriteLine("Failed to upload files " + UploadResult.StatusText)
           Return
         End If
         ' The installer runs only after a successful upload.
-        Dim igReTAOL As VMActionResult = ConnectToServer.mgr.vm_RunProcessInGuestByInstanceUUID(SelectedVMguest.vmInfrastructureID, SelectedVMguest.vmInstanceUUID, Cred, InstallPath + "\nsagentservice2.exe", "-i", "")
+        Dim InstallResult As VMActionResult = ConnectToServer.mgr.vm_RunProcessInGuestByInstanceUUID(SelectedVMguest.vmInfrastructureID, SelectedVMguest.vmInstanceUUID, Cred, InstallPath + "\nsagentservice2.exe", "-i", "")
         ' A fixed 3-second gap is the only spacing between the installer call and the service
         ' start.
         System.Threading.Thread.Sleep(3000)
-        Dim i2filtering As VMActionResult = ConnectToServer.mgr.vm_StartWindowsServiceInvmGuestByInstanceUUID(SelectedVMguest.vmInfrastructureID, SelectedVMguest.vmInstanceUUID, "nswinagent", Cred)
+        Dim StartServiceResult As VMActionResult = ConnectToServer.mgr.vm_StartWindowsServiceInvmGuestByInstanceUUID(SelectedVMguest.vmInfrastructureID, SelectedVMguest.vmInstanceUUID, "nswinagent", Cred)
       Else
-        Dim karre As VMActionResult = ConnectToServer.mgr.vm_createDirectoryInvmGuestByInstanceUUID(SelectedVMguest.vmInfrastructureID, SelectedVMguest.vmInstanceUUID, "c:\program files (x86)\Evtelin\Windows Agent", True, Cred)
-        If karre.Status = True Then
+        Dim CreateDirResult As VMActionResult = ConnectToServer.mgr.vm_createDirectoryInvmGuestByInstanceUUID(SelectedVMguest.vmInfrastructureID, SelectedVMguest.vmInstanceUUID, "c:\program files (x86)\Evtelin\Windows Agent", True, Cred)
+        If CreateDirResult.Status = True Then
 
         End If
       End If
@@ -286,11 +286,11 @@ Module Module1
     ' Whatever UninstallPath the caller passes, every check, uninstall and delete below works on
     ' this fixed directory.
     UninstallPath = "c:\program files (x86)\evtelin\windows agent"
-    Dim HartReturn As New VMActionResult
+    Dim Result As New VMActionResult
     Dim ProcesID As Long = 0
     Try
-      Dim mundalgcx As VMActionResult = ConnectToServer.mgr.vm_checkIfDirExistInvmGuestByInstanceUUID(SelectedVMguest.vmInfrastructureID, SelectedVMguest.vmInstanceUUID, UninstallPath, Cred)
-      If mundalgcx.Status = True Then
+      Dim InstallDirExist As VMActionResult = ConnectToServer.mgr.vm_checkIfDirExistInvmGuestByInstanceUUID(SelectedVMguest.vmInfrastructureID, SelectedVMguest.vmInstanceUUID, UninstallPath, Cred)
+      If InstallDirExist.Status = True Then
         Dim agentServices2Exist As VMActionResult = ConnectToServer.mgr.vm_checkIfFileExistInvmGuestByInstanceUUID(SelectedVMguest.vmInfrastructureID, SelectedVMguest.vmInstanceUUID, UninstallPath + "\nsagentservice2.exe", Cred)
         If agentServices2Exist.Status = True Then
           Dim RunningServices2 As VMActionResult = ConnectToServer.mgr.vm_checkIfExistRunningProcessInguestByInstanceUUID(SelectedVMguest.vmInfrastructureID, SelectedVMguest.vmInstanceUUID, Cred, "nsagentservice2.exe")
@@ -312,8 +312,8 @@ Module Module1
                 If StopServiceResult.Status = True Then
 
                 Else
-                  HartReturn.Status = False
-                  HartReturn.StatusText = "Failed to Stop Service " + StopServiceResult.StatusText
+                  Result.Status = False
+                  Result.StatusText = "Failed to Stop Service " + StopServiceResult.StatusText
                 End If
                 Dim IsRunning As VMActionResult = ConnectToServer.mgr.vm_checkIfExistRunningProcessIDInguestByInstanceUUID(SelectedVMguest.vmInfrastructureID, SelectedVMguest.vmInstanceUUID, Cred, ProcesID)
                 Debug.WriteLine("")
@@ -321,13 +321,13 @@ Module Module1
             End If
           End If
           ' The uninstall runs whether or not the stop succeeded; both failures only record text
-          ' in HartReturn.
+          ' in Result.
           Dim UnInstallResult As VMActionResult = ConnectToServer.mgr.vm_RunProcessInGuestByInstanceUUID(SelectedVMguest.vmInfrastructureID, SelectedVMguest.vmInstanceUUID, Cred, UninstallPath + "\nsagentservice2.exe", "-u", UninstallPath)
           If UnInstallResult.Status = True Then
 
           Else
-            HartReturn.Status = False
-            HartReturn.StatusText = "Failed to Uninstall Service " + UnInstallResult.StatusText
+            Result.Status = False
+            Result.StatusText = "Failed to Uninstall Service " + UnInstallResult.StatusText
           End If
           ' A 10-second pause between the uninstall and the recursive delete of the directory.
           System.Threading.Thread.Sleep(10000)
@@ -335,25 +335,25 @@ Module Module1
           ' A successful delete reports "Uninstall Successfull" only when neither the stop nor
           ' the uninstall recorded a failure.
           If DeleteAction.Status = True Then
-            If String.IsNullOrEmpty(HartReturn.StatusText) Then
-              HartReturn.Status = True
-              HartReturn.StatusText = "Uninstall Successfull"
+            If String.IsNullOrEmpty(Result.StatusText) Then
+              Result.Status = True
+              Result.StatusText = "Uninstall Successfull"
             End If
           Else
-            HartReturn.Status = False
-            HartReturn.StatusText = "Failed to delete Directory and files " + DeleteAction.StatusText
+            Result.Status = False
+            Result.StatusText = "Failed to delete Directory and files " + DeleteAction.StatusText
           End If
         End If
       Else
-        HartReturn.Status = False
-        HartReturn.StatusText = "Installation files does Not exist"
+        Result.Status = False
+        Result.StatusText = "Installation files does Not exist"
       End If
 
-      Return HartReturn
+      Return Result
     Catch ex As Exception
-      HartReturn.Status = False
-      HartReturn.StatusText = "Error in UninstallEvtelinAgentInGuest " + ex.Message.ToString
-      Return HartReturn
+      Result.Status = False
+      Result.StatusText = "Error in UninstallEvtelinAgentInGuest " + ex.Message.ToString
+      Return Result
     End Try
   End Function
   Function StopNSWinagentService() As VMActionResult
@@ -372,23 +372,23 @@ Module Module1
     Dim InstallPath As String = "c:\program files (x86)\evtelin\windows agent"
     Try
       Dim EvtelinAgentServiceVersion As FGGeneral.VMFileMetadata = vmAgent.getFileInfoFromFileInGuestByInstanceUUID(SelectedVMguest.vmInstanceUUID, Cred, InstallPath + "\nsagentservice2.exe")
-      Dim ikkecc As VMActionResult = ConnectToServer.mgr.vm_checkIfDirExistInvmGuestByInstanceUUID(SelectedVMguest.vmInfrastructureID, SelectedVMguest.vmInstanceUUID, InstallPath, Cred)
-      If ikkecc.Status = True Then
+      Dim InstallDirExist As VMActionResult = ConnectToServer.mgr.vm_checkIfDirExistInvmGuestByInstanceUUID(SelectedVMguest.vmInfrastructureID, SelectedVMguest.vmInstanceUUID, InstallPath, Cred)
+      If InstallDirExist.Status = True Then
         Dim vmFiles As New List(Of String)
         vmFiles.AddRange(Directory.GetFiles(SourcePath))
-        Dim krestId As VMActionResult = ConnectToServer.mgr.vm_UploadFilesToGuestByInstanceUUID(SelectedVMguest.vmInfrastructureID, SelectedVMguest.vmInstanceUUID, vmFiles, InstallPath, Cred)
-        If krestId.Status = True Then
+        Dim UploadResult As VMActionResult = ConnectToServer.mgr.vm_UploadFilesToGuestByInstanceUUID(SelectedVMguest.vmInfrastructureID, SelectedVMguest.vmInstanceUUID, vmFiles, InstallPath, Cred)
+        If UploadResult.Status = True Then
 
         Else
-          Console.WriteLine("Failed to upload files " + krestId.StatusText)
+          Console.WriteLine("Failed to upload files " + UploadResult.StatusText)
           Return
         End If
-        Dim igReTAOL As VMActionResult = ConnectToServer.mgr.vm_RunProcessInGuestByInstanceUUID(SelectedVMguest.vmInfrastructureID, SelectedVMguest.vmInstanceUUID, Cred, InstallPath + "\nsagentservice2.exe", "-i", "")
+        Dim InstallResult As VMActionResult = ConnectToServer.mgr.vm_RunProcessInGuestByInstanceUUID(SelectedVMguest.vmInfrastructureID, SelectedVMguest.vmInstanceUUID, Cred, InstallPath + "\nsagentservice2.exe", "-i", "")
         System.Threading.Thread.Sleep(3000)
-        Dim i2filtering As VMActionResult = ConnectToServer.mgr.vm_StartWindowsServiceInvmGuestByInstanceUUID(SelectedVMguest.vmInfrastructureID, SelectedVMguest.vmInstanceUUID, "nswinagent", Cred)
+        Dim StartServiceResult As VMActionResult = ConnectToServer.mgr.vm_StartWindowsServiceInvmGuestByInstanceUUID(SelectedVMguest.vmInfrastructureID, SelectedVMguest.vmInstanceUUID, "nswinagent", Cred)
       Else
-        Dim karre As VMActionResult = ConnectToServer.mgr.vm_createDirectoryInvmGuestByInstanceUUID(SelectedVMguest.vmInfrastructureID, SelectedVMguest.vmInstanceUUID, "c:\program files (x86)\Evtelin\Windows Agent", True, Cred)
-        If karre.Status = True Then
+        Dim CreateDirResult As VMActionResult = ConnectToServer.mgr.vm_createDirectoryInvmGuestByInstanceUUID(SelectedVMguest.vmInfrastructureID, SelectedVMguest.vmInstanceUUID, "c:\program files (x86)\Evtelin\Windows Agent", True, Cred)
+        If CreateDirResult.Status = True Then
 
         End If
       End If
