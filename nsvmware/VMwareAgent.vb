@@ -1864,7 +1864,7 @@ Public Class VMwareAgent
     ''' Used as a per-request callback by both upload and download. It leaves the process-wide
     ''' certificate policy untouched.
     ''' </summary>
-    Private Function CheckRemoteserverCertificate(ender As [Object], certificate As X509Certificate, chain As X509Chain, sslPolicyErrors As SslPolicyErrors) As Boolean
+    Private Function CheckRemoteserverCertificate(sender As Object, certificate As X509Certificate, chain As X509Chain, sslPolicyErrors As SslPolicyErrors) As Boolean
         Try
 
             Return sslPolicyErrors = SslPolicyErrors.None
@@ -1882,12 +1882,12 @@ Public Class VMwareAgent
     ''' gives an empty list.
     ''' </summary>
     Public Function getDataStores() As List(Of vmDatastore)
-        Dim DialListData As New List(Of EntityViewBase)
-        Dim DialList As New List(Of vmDatastore)
+        Dim EntityViews As New List(Of EntityViewBase)
+        Dim DatastoreList As New List(Of vmDatastore)
         Try
-            DialListData = vmClient.FindEntityViews(GetType(Datastore), Nothing, Nothing, Nothing)
-            If Not IsNothing(DialListData) Then
-                For Each Datastore As Datastore In DialListData
+            EntityViews = vmClient.FindEntityViews(GetType(Datastore), Nothing, Nothing, Nothing)
+            If Not IsNothing(EntityViews) Then
+                For Each Datastore As Datastore In EntityViews
                     ' RefreshDatastore asks the server to refresh the space figures before
                     ' Summary is read. UsedStorage is derived below: a Capacity of 500 GB with
                     ' 120 GB free gives 380 GB used.
@@ -1898,19 +1898,19 @@ Public Class VMwareAgent
                     nceDatastore.FreeStorage = Datastore.Summary.FreeSpace
                     nceDatastore.TotalStorage = Datastore.Summary.Capacity
                     nceDatastore.UsedStorage = nceDatastore.TotalStorage - nceDatastore.FreeStorage
-                    DialList.Add(nceDatastore)
+                    DatastoreList.Add(nceDatastore)
                 Next
             End If
 
-            Return DialList
+            Return DatastoreList
         Catch ex As Exception
             Return Nothing
         Finally
-            If Not IsNothing(DialListData) Then
-                DialListData.Clear()
+            If Not IsNothing(EntityViews) Then
+                EntityViews.Clear()
             End If
-            DialListData = Nothing
-            DialList = Nothing
+            EntityViews = Nothing
+            DatastoreList = Nothing
         End Try
     End Function
     ''' <summary>
@@ -1919,17 +1919,17 @@ Public Class VMwareAgent
     ''' </summary>
     Public Function getDatastoreData(DataStore As String) As StorageData
         Dim Filter As NameValueCollection = New NameValueCollection()
-        Dim Alarms As List(Of EntityViewBase)
+        Dim EntityViews As List(Of EntityViewBase)
         Try
             ' The stopwatch covers only the lookup round trip, not RefreshDatastore, and its
             ' milliseconds are reported as the response time.
             Dim sw As Stopwatch = Stopwatch.StartNew()
             Filter.Add("Summary.Datastore", DataStore)
-            Alarms = vmClient.FindEntityViews(GetType(Datastore), Nothing, Filter, Nothing)
+            EntityViews = vmClient.FindEntityViews(GetType(Datastore), Nothing, Filter, Nothing)
             sw.Stop()
 
-            If Not IsNothing(Alarms) Then
-                For Each ds As Datastore In Alarms
+            If Not IsNothing(EntityViews) Then
+                For Each ds As Datastore In EntityViews
                     ds.RefreshDatastore()
                     Dim NewDataStorePerf As New StorageData
                     NewDataStorePerf.freestorage = ds.Summary.FreeSpace
@@ -1951,7 +1951,7 @@ Public Class VMwareAgent
         Catch ex As Exception
             Return Nothing
         Finally
-            Alarms = Nothing
+            EntityViews = Nothing
             Filter = Nothing
         End Try
     End Function
@@ -2185,22 +2185,22 @@ Public Class VMwareAgent
     ''' </summary>
     Public Function getVMByMoRef(ByVal vmID As String) As VirtualMachine
         Dim Filter As NameValueCollection = New NameValueCollection()
-        Dim Alarms As List(Of EntityViewBase) = New List(Of EntityViewBase)
+        Dim EntityViews As List(Of EntityViewBase) = New List(Of EntityViewBase)
         Try
             Filter.Add("Summary.Vm", vmID)
-            Alarms = vmClient.FindEntityViews(GetType(VirtualMachine), Nothing, Filter, Nothing)
+            EntityViews = vmClient.FindEntityViews(GetType(VirtualMachine), Nothing, Filter, Nothing)
 
-            If Not IsNothing(Alarms) Then
-                Return Alarms(0)
+            If Not IsNothing(EntityViews) Then
+                Return EntityViews(0)
             Else
                 Return Nothing
             End If
         Catch ex As Exception
             Return Nothing
         Finally
-            If Not IsNothing(Alarms) Then
-                Alarms.Clear()
-                Alarms = Nothing
+            If Not IsNothing(EntityViews) Then
+                EntityViews.Clear()
+                EntityViews = Nothing
             End If
             Filter = Nothing
         End Try
@@ -2245,27 +2245,27 @@ Public Class VMwareAgent
     ''' <summary>
     ''' Every ByInstanceUUID method resolves its VM here. The filter matches
     ''' Summary.Config.InstanceUuid and the first match is used. No match, an empty result or an
-    ''' exception all give Nothing. The Finally clears the search list only after Alarms(0) was
+    ''' exception all give Nothing. The Finally clears the search list only after EntityViews(0) was
     ''' taken, so the returned VM is unaffected.
     ''' </summary>
     Public Function getVMByInstanceUUID(ByVal vmInstaunceUUID As String) As VirtualMachine
         Dim Filter As NameValueCollection = New NameValueCollection()
-        Dim Alarms As List(Of EntityViewBase) = New List(Of EntityViewBase)
+        Dim EntityViews As List(Of EntityViewBase) = New List(Of EntityViewBase)
         Try
             Filter.Add("Summary.Config.InstanceUuid", vmInstaunceUUID)
-            Alarms = vmClient.FindEntityViews(GetType(VirtualMachine), Nothing, Filter, Nothing)
+            EntityViews = vmClient.FindEntityViews(GetType(VirtualMachine), Nothing, Filter, Nothing)
 
-            If Not IsNothing(Alarms) Then
-                Return Alarms(0)
+            If Not IsNothing(EntityViews) Then
+                Return EntityViews(0)
             Else
                 Return Nothing
             End If
         Catch ex As Exception
             Return Nothing
         Finally
-            If Not IsNothing(Alarms) Then
-                Alarms.Clear()
-                Alarms = Nothing
+            If Not IsNothing(EntityViews) Then
+                EntityViews.Clear()
+                EntityViews = Nothing
             End If
             Filter = Nothing
         End Try
@@ -2516,21 +2516,21 @@ Public Class VMwareAgent
     ''' </summary>
     Public Function getVMByHostname(ByVal Hostname As String) As VirtualMachine
         Dim Filter As NameValueCollection = New NameValueCollection()
-        Dim Alarms As List(Of EntityViewBase) = New List(Of EntityViewBase)
+        Dim EntityViews As List(Of EntityViewBase) = New List(Of EntityViewBase)
         Try
             Filter.Add("Summary.Config.Name", Hostname)
-            Alarms = vmClient.FindEntityViews(GetType(VirtualMachine), Nothing, Filter, Nothing)
+            EntityViews = vmClient.FindEntityViews(GetType(VirtualMachine), Nothing, Filter, Nothing)
 
-            If Not IsNothing(Alarms) Then
-                Return Alarms(0)
+            If Not IsNothing(EntityViews) Then
+                Return EntityViews(0)
             Else
                 Return Nothing
             End If
         Catch ex As Exception
             Return Nothing
         Finally
-            If Not IsNothing(Alarms) Then
-                Alarms = Nothing
+            If Not IsNothing(EntityViews) Then
+                EntityViews = Nothing
             End If
             Filter = Nothing
         End Try
@@ -2542,7 +2542,7 @@ Public Class VMwareAgent
     ''' </summary>
     Public Function getVMsByState(VMState As String) As List(Of vmGuest)
         Dim Filter As NameValueCollection = New NameValueCollection()
-        Dim Alarms As List(Of EntityViewBase) = New List(Of EntityViewBase)
+        Dim EntityViews As List(Of EntityViewBase) = New List(Of EntityViewBase)
         Dim VMList As New List(Of vmGuest)
         Try
             'Check if Loged in
@@ -2554,11 +2554,11 @@ Public Class VMwareAgent
             Else
                 Filter = Nothing
             End If
-            Alarms = vmClient.FindEntityViews(GetType(VirtualMachine), Nothing, Filter, Nothing)
+            EntityViews = vmClient.FindEntityViews(GetType(VirtualMachine), Nothing, Filter, Nothing)
 
-            If Not IsNothing(Alarms) Then
+            If Not IsNothing(EntityViews) Then
 
-                For Each vm As VirtualMachine In Alarms
+                For Each vm As VirtualMachine In EntityViews
                     Debug.WriteLine("Name : " & vm.Name & ", Moref : " & vm.Summary.Vm.Value & ", InstanceUuid : " & vm.Config.InstanceUuid & " ,VMPath " & vm.Summary.Config.VmPathName)
                     VMList.Add(getvmGuestFromVirtualMachine(vm))
                 Next
@@ -2568,8 +2568,8 @@ Public Class VMwareAgent
         Catch ex As Exception
             Return Nothing
         Finally
-            If Not IsNothing(Alarms) Then
-                Alarms = Nothing
+            If Not IsNothing(EntityViews) Then
+                EntityViews = Nothing
             End If
             If Not IsNothing(VMList) Then
                 VMList = Nothing
@@ -2890,20 +2890,20 @@ Public Class VMwareAgent
     End Function
     Private Function getHostByMoRef(ByVal HostID As String) As HostSystem
         Dim Filter As NameValueCollection = New NameValueCollection()
-        Dim Alarms As List(Of EntityViewBase) = New List(Of EntityViewBase)
+        Dim EntityViews As List(Of EntityViewBase) = New List(Of EntityViewBase)
         Try
             Filter.Add("Summary.Host", HostID)
-            Alarms = vmClient.FindEntityViews(GetType(HostSystem), Nothing, Filter, Nothing)
+            EntityViews = vmClient.FindEntityViews(GetType(HostSystem), Nothing, Filter, Nothing)
 
-            If Not IsNothing(Alarms) Then
-                Return Alarms(0)
+            If Not IsNothing(EntityViews) Then
+                Return EntityViews(0)
             Else
                 Return Nothing
             End If
         Catch ex As Exception
             Return Nothing
         Finally
-            Alarms = Nothing
+            EntityViews = Nothing
             Filter = Nothing
         End Try
     End Function
@@ -2913,20 +2913,20 @@ Public Class VMwareAgent
     ''' </summary>
     Private Function getHostByUUID(ByVal UUID As String) As HostSystem
         Dim Filter As NameValueCollection = New NameValueCollection()
-        Dim Alarms As List(Of EntityViewBase) = New List(Of EntityViewBase)
+        Dim EntityViews As List(Of EntityViewBase) = New List(Of EntityViewBase)
         Try
             Filter.Add("Summary.Hardware.Uuid", UUID)
-            Alarms = vmClient.FindEntityViews(GetType(HostSystem), Nothing, Filter, Nothing)
+            EntityViews = vmClient.FindEntityViews(GetType(HostSystem), Nothing, Filter, Nothing)
 
-            If Not IsNothing(Alarms) Then
-                Return Alarms(0)
+            If Not IsNothing(EntityViews) Then
+                Return EntityViews(0)
             Else
                 Return Nothing
             End If
         Catch ex As Exception
             Return Nothing
         Finally
-            Alarms = Nothing
+            EntityViews = Nothing
             Filter = Nothing
         End Try
     End Function
@@ -2956,30 +2956,30 @@ Public Class VMwareAgent
     End Function
     Private Function getHostDirect(ByVal HostID As String) As HostSystem
         Dim Filter As NameValueCollection = New NameValueCollection()
-        Dim Alarms As List(Of EntityViewBase) = New List(Of EntityViewBase)
+        Dim EntityViews As List(Of EntityViewBase) = New List(Of EntityViewBase)
         Try
-            Alarms = vmClient.FindEntityViews(GetType(HostSystem), Nothing, Nothing, Nothing)
+            EntityViews = vmClient.FindEntityViews(GetType(HostSystem), Nothing, Nothing, Nothing)
 
-            If Not IsNothing(Alarms) Then
-                Return Alarms(0)
+            If Not IsNothing(EntityViews) Then
+                Return EntityViews(0)
             Else
                 Return Nothing
             End If
         Catch ex As Exception
             Return Nothing
         Finally
-            Alarms = Nothing
+            EntityViews = Nothing
             Filter = Nothing
         End Try
     End Function
     Public Function getAllHosts() As List(Of vmHost)
-        Dim Alarms As List(Of EntityViewBase) = New List(Of EntityViewBase)
+        Dim EntityViews As List(Of EntityViewBase) = New List(Of EntityViewBase)
         Dim HostSystemList As New List(Of vmHost)
 
         Try
-            Alarms = vmClient.FindEntityViews(GetType(HostSystem), Nothing, Nothing, Nothing)
-            If Not IsNothing(Alarms) Then
-                For Each ActiveHost As HostSystem In Alarms
+            EntityViews = vmClient.FindEntityViews(GetType(HostSystem), Nothing, Nothing, Nothing)
+            If Not IsNothing(EntityViews) Then
+                For Each ActiveHost As HostSystem In EntityViews
                     Debug.WriteLine("Name " & ActiveHost.Name & " " & ActiveHost.Summary.Hardware.Uuid)
                     Dim nceHost As vmHost = HostSytemToVMHost(ActiveHost)
                     If Not IsNothing(nceHost) Then
@@ -2991,7 +2991,7 @@ Public Class VMwareAgent
         Catch ex As Exception
             Return Nothing
         Finally
-            Alarms = Nothing
+            EntityViews = Nothing
             If Not IsNothing(HostSystemList) Then
                 HostSystemList = Nothing
             End If
@@ -3418,13 +3418,13 @@ Public Class VMwareAgent
     ''' two forms are not interchangeable. HostFolder and VMFolder are stored the same way.
     ''' </summary>
     Public Function getAllDatacenters() As List(Of vmDatacenter)
-        Dim DialListData As New List(Of EntityViewBase)
+        Dim EntityViews As New List(Of EntityViewBase)
         Dim DatacenterList As New List(Of vmDatacenter)
 
         Try
-            DialListData = vmClient.FindEntityViews(GetType(Datacenter), Nothing, Nothing, Nothing)
-            If Not IsNothing(DialListData) Then
-                For Each dataCenter As Datacenter In DialListData
+            EntityViews = vmClient.FindEntityViews(GetType(Datacenter), Nothing, Nothing, Nothing)
+            If Not IsNothing(EntityViews) Then
+                For Each dataCenter As Datacenter In EntityViews
                     Debug.WriteLine("Name " & dataCenter.Name & " " & dataCenter.MoRef.Value.ToString())
 
 
@@ -3440,10 +3440,10 @@ Public Class VMwareAgent
         Catch ex As Exception
             Return Nothing
         Finally
-            If Not IsNothing(DialListData) Then
-                DialListData.Clear()
+            If Not IsNothing(EntityViews) Then
+                EntityViews.Clear()
             End If
-            DialListData = Nothing
+            EntityViews = Nothing
         End Try
     End Function
     ''' <summary>
@@ -3451,12 +3451,12 @@ Public Class VMwareAgent
     ''' arrives in megabytes and is scaled to bytes below to match.
     ''' </summary>
     Public Function getAllClusterComputeRessources() As List(Of vmCluster)
-        Dim DialListData As New List(Of EntityViewBase)
+        Dim EntityViews As New List(Of EntityViewBase)
         Dim ClusterList As New List(Of vmCluster)
         Try
-            DialListData = vmClient.FindEntityViews(GetType(ClusterComputeResource), Nothing, Nothing, Nothing)
-            If Not IsNothing(DialListData) Then
-                For Each cluster As ClusterComputeResource In DialListData
+            EntityViews = vmClient.FindEntityViews(GetType(ClusterComputeResource), Nothing, Nothing, Nothing)
+            If Not IsNothing(EntityViews) Then
+                For Each cluster As ClusterComputeResource In EntityViews
                     Debug.WriteLine("Name " & cluster.Name & " " & cluster.MoRef.Value.ToString())
                     Dim newVMWareCs As New vmCluster
                     newVMWareCs.vmMoRef = cluster.MoRef.ToString
@@ -3477,20 +3477,20 @@ Public Class VMwareAgent
             Debug.WriteLine("")
             Return Nothing
         Finally
-            If Not IsNothing(DialListData) Then
-                DialListData.Clear()
+            If Not IsNothing(EntityViews) Then
+                EntityViews.Clear()
             End If
-            DialListData = Nothing
+            EntityViews = Nothing
         End Try
     End Function
     Public Function getAllFolders()
         Dim filter As New NameValueCollection()
-        Dim DialListData As New List(Of EntityViewBase)
+        Dim EntityViews As New List(Of EntityViewBase)
 
         Try
-            DialListData = vmClient.FindEntityViews(GetType(Folder), Nothing, Nothing, Nothing)
+            EntityViews = vmClient.FindEntityViews(GetType(Folder), Nothing, Nothing, Nothing)
             Debug.WriteLine("")
-            Return DialListData
+            Return EntityViews
 
         Catch ex As Exception
             Debug.WriteLine("")
@@ -3499,13 +3499,13 @@ Public Class VMwareAgent
     End Function
     Public Function getFolderByFolderID(ByVal FolderID As String)
         Dim filter As New NameValueCollection()
-        Dim DialListData As New List(Of EntityViewBase)
+        Dim EntityViews As New List(Of EntityViewBase)
         Try
 
             filter.Add("MoRef.Value", FolderID)
 
-            DialListData = vmClient.FindEntityViews(GetType(Folder), Nothing, filter, Nothing)
-            Return DialListData
+            EntityViews = vmClient.FindEntityViews(GetType(Folder), Nothing, filter, Nothing)
+            Return EntityViews
 
 
         Catch ex As Exception
@@ -3518,15 +3518,15 @@ Public Class VMwareAgent
     ''' </summary>
     Public Function getDatacenterByName(ByVal Name As String) As vmDatacenter
         Dim filter As New NameValueCollection()
-        Dim DialListData As New List(Of EntityViewBase)
+        Dim EntityViews As New List(Of EntityViewBase)
         Dim DatacenterList As New List(Of vmDatacenter)
 
         Try
             filter.Add("name", Name)
 
-            DialListData = vmClient.FindEntityViews(GetType(Datacenter), Nothing, filter, Nothing)
-            If Not IsNothing(DialListData) Then
-                For Each dataCenter As Datacenter In DialListData
+            EntityViews = vmClient.FindEntityViews(GetType(Datacenter), Nothing, filter, Nothing)
+            If Not IsNothing(EntityViews) Then
+                For Each dataCenter As Datacenter In EntityViews
                     Debug.WriteLine("Name " & dataCenter.Name & " " & dataCenter.MoRef.Value.ToString())
                     Dim newVMWareDC As New vmDatacenter
                     newVMWareDC.vmMoref = dataCenter.MoRef.ToString
@@ -3542,10 +3542,10 @@ Public Class VMwareAgent
         Catch ex As Exception
             Return Nothing
         Finally
-            If Not IsNothing(DialListData) Then
-                DialListData.Clear()
+            If Not IsNothing(EntityViews) Then
+                EntityViews.Clear()
             End If
-            DialListData = Nothing
+            EntityViews = Nothing
         End Try
     End Function
     Public Function getClusters()
