@@ -2602,15 +2602,14 @@ Public Class VMwareAgent
                     ' of 34,359,738,368 that is 25 percent used, 75 percent free and
                     ' 25,769,803,776 bytes free.
                     Dim AggreatedMemoryUsageBytes As Long = OSMemUsage * 1024
-                    Dim FreeMemory As New Long
-                    FreeMemory = CType(tmpPhysicalPerf - AggreatedMemoryUsageBytes, Long)
+                    Dim FreeMemory As Long = tmpPhysicalPerf - AggreatedMemoryUsageBytes
                     NewMemData.freememory = FreeMemory
-                    NewMemData.totalmemory = CType(tmpPhysicalPerf, Long)
-                    NewMemData.usedmemory = CType(AggreatedMemoryUsageBytes, Long)
+                    NewMemData.totalmemory = tmpPhysicalPerf
+                    NewMemData.usedmemory = AggreatedMemoryUsageBytes
                     ' CType to Integer rounds to the nearest whole percent, and halves go to
                     ' the even number.
-                    Dim tmpusedmemoryPercent = CType(CType(AggreatedMemoryUsageBytes / tmpPhysicalPerf, Double) * 100, Integer)
-                    Dim tmpfreememoryPercent = CType(CType(FreeMemory / tmpPhysicalPerf, Double) * 100, Integer)
+                    Dim tmpusedmemoryPercent = CType(AggreatedMemoryUsageBytes / tmpPhysicalPerf * 100, Integer)
+                    Dim tmpfreememoryPercent = CType(FreeMemory / tmpPhysicalPerf * 100, Integer)
                     NewMemData.usedmemoryPercent = tmpusedmemoryPercent
                     NewMemData.freememoryPercent = tmpfreememoryPercent
                     ' LastCheck carries the used percentage, the same value as
@@ -2618,11 +2617,11 @@ Public Class VMwareAgent
                     NewMemData.LastCheck = tmpusedmemoryPercent
                     NewMemData.Loss = 0
                 Else
-                    NewMemData.totalmemory = CType(0, Double)
-                    NewMemData.freememory = CType(0, Double)
-                    NewMemData.usedmemory = CType(0, Double)
-                    NewMemData.usedmemoryPercent = CType(0, Integer)
-                    NewMemData.freememoryPercent = CType(0, Integer)
+                    NewMemData.totalmemory = 0
+                    NewMemData.freememory = 0
+                    NewMemData.usedmemory = 0
+                    NewMemData.usedmemoryPercent = 0
+                    NewMemData.freememoryPercent = 0
                     NewMemData.Loss = 100
                     NewMemData.LastCheck = 0
                 End If
@@ -3576,7 +3575,7 @@ Public Class VMwareAgent
                 'Check that installation was successful
 
                 vm = getVMByInstanceUUID(UUID)
-                If CDbl(vm.Guest.ToolsStatus) = "2" Then
+                If vm.Guest.ToolsStatus = VirtualMachineToolsStatus.toolsOld Then
                     Return False
                 Else
                     Return True
